@@ -83,6 +83,14 @@ Public Class HaloMemoryMap
     End Function
 
     ''' <summary>
+    ''' Chr maps bytes of 128 and up through the ANSI code page, which .NET only has once the
+    ''' code-page encodings are registered.
+    ''' </summary>
+    Shared Sub New()
+        System.Text.Encoding.RegisterProvider(System.Text.CodePagesEncodingProvider.Instance)
+    End Sub
+
+    ''' <summary>
     ''' Exits silently, leaving the fields untouched, when no "halo" process exists or OpenProcess
     ''' returns a zero handle.
     ''' </summary>
