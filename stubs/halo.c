@@ -47,9 +47,13 @@ int main(int argc, char **argv)
     fseek(file, 0, SEEK_END);
     size = ftell(file);
     rewind(file);
-    map = malloc(size > 0 ? size : 1);
-    if (!map || fread(map, 1, size, file) != (size_t)size || size < HEADER_SIZE) {
+    if (size < HEADER_SIZE) {
         fprintf(stderr, "halo: %s: too short for a map header\n", argv[1]);
+        return 1;
+    }
+    map = malloc(size);
+    if (!map || fread(map, 1, size, file) != (size_t)size) {
+        fprintf(stderr, "halo: %s: cannot be read\n", argv[1]);
         return 1;
     }
     fclose(file);

@@ -17,17 +17,15 @@ Public Class HaloMemoryMapTests
             Assert.Equal(5, Map.TagCount)
             Assert.Equal(576, Map.MetaSize)
             Dim Expected = {
-                ("wrld", "ÿÿÿÿ", &HE1740000, &H40440100, &H60, "levels\sample"),
-                ("bitm", "ÿÿÿÿ", &HE1750001, &H40440160, &H40, "ui\cursor"),
-                ("snd!", "ÿÿÿÿ", &HE1760002, &H404401A0, &H20, "sound\click"),
-                ("bitm", "ÿÿÿÿ", &HE1770003, &H404401C0, &H30, "ui\font"),
-                ("lamp", "prop", &HE1780004, &H404401F0, &H50, "props\lamp")}
+                ("wrld", "ÿÿÿÿ", &HE1740000, &H40440100, &H60, "levels\sample" & Chr(0)),
+                ("bitm", "ÿÿÿÿ", &HE1750001, &H40440160, &H40, "ui\cursor" & Chr(0)),
+                ("snd!", "ÿÿÿÿ", &HE1760002, &H404401A0, &H20, "sound\click" & Chr(0)),
+                ("bitm", "ÿÿÿÿ", &HE1770003, &H404401C0, &H30, "ui\font" & Chr(0)),
+                ("lamp", "prop", &HE1780004, &H404401F0, &H50, "props\lamp" & Chr(0))}
             Assert.Equal(Expected.Length, Map.TagCache.Length)
             For i = 0 To Expected.Length - 1
                 Dim Tag As MemoryTag = Map.TagCache(i)
-                Dim Want = Expected(i)
-                Assert.Equal((Want.Item1, Want.Item2, Want.Item3, Want.Item4, Want.Item5, Want.Item6 & Chr(0)),
-                             (Tag.class1, Tag.class2, Tag.ident, Tag.TagOffset, Tag.TagSize, Tag.TagName))
+                Assert.Equal(Expected(i), (Tag.class1, Tag.class2, Tag.ident, Tag.TagOffset, Tag.TagSize, Tag.TagName))
                 Assert.Same(Tag, Map.TagsByName(Tag.class1 & ";" & Tag.TagName))
                 Assert.Same(Tag, Map.TagsByIndent(Tag.ident))
             Next
