@@ -105,13 +105,13 @@ Public Class HaloMemoryMap
         ' against.
         ReadProcessMemory(hProc, &H6A8090, MetaSize, 4, 0)
         ' Nonzero seed so the loop runs at least once; each pass reads one byte of the name at
-        ' HeaderAddress + 32 and stops after a zero byte is read.
+        ' HeaderAddress + 32 and stops after a zero byte is read, which is not appended.
         AmountRead = 1
         MapName = ""
         y2 = 0
         While AmountRead <> 0
             ReadProcessMemory(hProc, HeaderAddress + 32 + y2, AmountRead, 1, 0)
-            MapName &= Chr(AmountRead)
+            If AmountRead <> 0 Then MapName &= Chr(AmountRead)
             y2 += 1
         End While
         ReadProcessMemory(hProc, IndexAddress, TagsAddress, 4, 0)
@@ -153,7 +153,7 @@ Public Class HaloMemoryMap
             ReadProcessMemory(hProc, ThisDisplayTag.NameOffset, b, 1, 0)
             While b <> 0
                 ReadProcessMemory(hProc, ThisDisplayTag.NameOffset + x, b, 1, 0)
-                name &= Chr(b)
+                If b <> 0 Then name &= Chr(b)
                 x += 1
             End While
             ThisDisplayTag.TagName = name
@@ -194,6 +194,7 @@ Public Class HaloMemoryMap
         Next
         ' Sorted once after all classes are collected; TagsByClass lists keep index order.
         Array.Sort(Classess)
+        CloseHandle(hProc)
     End Sub
 
 End Class

@@ -1,6 +1,7 @@
-/* Stand-in for Windows' kernel32 on Linux: only the two calls HaloMemoryMap makes, OpenProcess and
-   ReadProcessMemory, working on this machine's processes. Built as bin/libkernel32.so, the name
-   .NET looks up for DllImport "kernel32". A handle is the process id. */
+/* Stand-in for Windows' kernel32 on Linux: only the calls HaloMemoryMap makes, OpenProcess,
+   ReadProcessMemory and CloseHandle, working on this machine's processes. Built as
+   bin/libkernel32.so, the name .NET looks up for DllImport "kernel32". A handle is the process id,
+   so closing one has nothing to release. */
 #define _GNU_SOURCE
 #include <errno.h>
 #include <signal.h>
@@ -24,4 +25,9 @@ int ReadProcessMemory(int process, int address, void *buffer, int size, int *rea
     if (read)
         *read = n < 0 ? 0 : (int)n;
     return n == size;
+}
+
+int CloseHandle(int object)
+{
+    return object != 0;
 }

@@ -13,15 +13,15 @@ Public Class HaloMemoryMapTests
             Assert.StartsWith("halo:", Halo.StandardOutput.ReadLine())
             Dim Map As New HaloMemoryMap
             Map.LoadMap()
-            Assert.Equal("sample" & Chr(0), Map.MapName)
+            Assert.Equal("sample", Map.MapName)
             Assert.Equal(5, Map.TagCount)
             Assert.Equal(576, Map.MetaSize)
             Dim Expected = {
-                ("wrld", "ÿÿÿÿ", &HE1740000, &H40440100, &H60, "levels\sample" & Chr(0)),
-                ("bitm", "ÿÿÿÿ", &HE1750001, &H40440160, &H40, "ui\cursor" & Chr(0)),
-                ("snd!", "ÿÿÿÿ", &HE1760002, &H404401A0, &H20, "sound\click" & Chr(0)),
-                ("bitm", "ÿÿÿÿ", &HE1770003, &H404401C0, &H30, "ui\font" & Chr(0)),
-                ("lamp", "prop", &HE1780004, &H404401F0, &H50, "props\lamp" & Chr(0))}
+                ("wrld", "ÿÿÿÿ", &HE1740000, &H40440100, &H60, "levels\sample"),
+                ("bitm", "ÿÿÿÿ", &HE1750001, &H40440160, &H40, "ui\cursor"),
+                ("snd!", "ÿÿÿÿ", &HE1760002, &H404401A0, &H20, "sound\click"),
+                ("bitm", "ÿÿÿÿ", &HE1770003, &H404401C0, &H30, "ui\font"),
+                ("lamp", "prop", &HE1780004, &H404401F0, &H50, "props\lamp")}
             Assert.Equal(Expected.Length, Map.TagCache.Length)
             For i = 0 To Expected.Length - 1
                 Dim Tag As MemoryTag = Map.TagCache(i)
@@ -30,7 +30,7 @@ Public Class HaloMemoryMapTests
                 Assert.Same(Tag, Map.TagsByIndent(Tag.ident))
             Next
             Assert.Equal("objt", Map.TagCache(4).class3)
-            Assert.Equal({"ui\cursor" & Chr(0), "ui\font" & Chr(0)}, CType(Map.TagsByClass("bitm"), String()))
+            Assert.Equal({"ui\cursor", "ui\font"}, CType(Map.TagsByClass("bitm"), String()))
             Assert.Equal({"bitm", "lamp", "snd!", "wrld"}, Map.Classess)
         Finally
             Halo.Kill()
