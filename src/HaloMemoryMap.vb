@@ -95,7 +95,7 @@ Public Class HaloMemoryMap
     ''' returns a zero handle.
     ''' </summary>
     Public Sub LoadMap()
-        Dim hProc, AmountRead, DisplayName, NameOffset, TagSize As Integer, temp() As Byte, Offsets(1) As Long
+        Dim hProc, AmountRead, TagIndex, EntryAddress, TagSize As Integer, temp() As Byte, Offsets(1) As Long
         Dim Old(1) As Integer, x, b, y2 As Integer, name As String, TagPointers(), CurrentTagList() As String
         Dim Processes() As Process = System.Diagnostics.Process.GetProcessesByName("halo")
         If Processes.Length = 0 Then Exit Sub
@@ -117,35 +117,35 @@ Public Class HaloMemoryMap
         ReadProcessMemory(hProc, IndexAddress, TagsAddress, 4, 0)
         ' The tag count sits 12 bytes after the tags pointer in the index header.
         ReadProcessMemory(hProc, IndexAddress + 12, TagCount, 4, 0)
-        For DisplayName = 0 To TagCount - 1
+        For TagIndex = 0 To TagCount - 1
             ReDim temp(4)
             ' Entries are 32 bytes apart, so entry 3 starts at TagsAddress + 96.
-            NameOffset = TagsAddress + (DisplayName * 32)
+            EntryAddress = TagsAddress + (TagIndex * 32)
             Dim ThisDisplayTag As New MemoryTag
             ' Class codes are stored byte-reversed; bytes "a","b","c","d" at +0..+3 become the
             ' string "dcba".
-            ReadProcessMemory(hProc, NameOffset + 0, temp(0), 1, 0)
-            ReadProcessMemory(hProc, NameOffset + 1, temp(1), 1, 0)
-            ReadProcessMemory(hProc, NameOffset + 2, temp(2), 1, 0)
-            ReadProcessMemory(hProc, NameOffset + 3, temp(3), 1, 0)
+            ReadProcessMemory(hProc, EntryAddress + 0, temp(0), 1, 0)
+            ReadProcessMemory(hProc, EntryAddress + 1, temp(1), 1, 0)
+            ReadProcessMemory(hProc, EntryAddress + 2, temp(2), 1, 0)
+            ReadProcessMemory(hProc, EntryAddress + 3, temp(3), 1, 0)
             ThisDisplayTag.class1 = Chr(temp(3)) & Chr(temp(2)) & Chr(temp(1)) & Chr(temp(0))
-            ReadProcessMemory(hProc, NameOffset + 4, temp(0), 1, 0)
-            ReadProcessMemory(hProc, NameOffset + 5, temp(1), 1, 0)
-            ReadProcessMemory(hProc, NameOffset + 6, temp(2), 1, 0)
-            ReadProcessMemory(hProc, NameOffset + 7, temp(3), 1, 0)
+            ReadProcessMemory(hProc, EntryAddress + 4, temp(0), 1, 0)
+            ReadProcessMemory(hProc, EntryAddress + 5, temp(1), 1, 0)
+            ReadProcessMemory(hProc, EntryAddress + 6, temp(2), 1, 0)
+            ReadProcessMemory(hProc, EntryAddress + 7, temp(3), 1, 0)
             ThisDisplayTag.class2 = Chr(temp(3)) & Chr(temp(2)) & Chr(temp(1)) & Chr(temp(0))
-            ReadProcessMemory(hProc, NameOffset + 8, temp(0), 1, 0)
-            ReadProcessMemory(hProc, NameOffset + 9, temp(1), 1, 0)
-            ReadProcessMemory(hProc, NameOffset + 10, temp(2), 1, 0)
-            ReadProcessMemory(hProc, NameOffset + 11, temp(3), 1, 0)
+            ReadProcessMemory(hProc, EntryAddress + 8, temp(0), 1, 0)
+            ReadProcessMemory(hProc, EntryAddress + 9, temp(1), 1, 0)
+            ReadProcessMemory(hProc, EntryAddress + 10, temp(2), 1, 0)
+            ReadProcessMemory(hProc, EntryAddress + 11, temp(3), 1, 0)
             ThisDisplayTag.class3 = Chr(temp(3)) & Chr(temp(2)) & Chr(temp(1)) & Chr(temp(0))
             ' Remaining fields at +12..+28: ident, name pointer, tag data pointer and two Integers
             ' kept in Zeros.
-            ReadProcessMemory(hProc, NameOffset + 12, ThisDisplayTag.ident, 4, 0)
-            ReadProcessMemory(hProc, NameOffset + 16, ThisDisplayTag.NameOffset, 4, 0)
-            ReadProcessMemory(hProc, NameOffset + 20, ThisDisplayTag.TagOffset, 4, 0)
-            ReadProcessMemory(hProc, NameOffset + 24, ThisDisplayTag.Zeros(0), 4, 0)
-            ReadProcessMemory(hProc, NameOffset + 28, ThisDisplayTag.Zeros(1), 4, 0)
+            ReadProcessMemory(hProc, EntryAddress + 12, ThisDisplayTag.ident, 4, 0)
+            ReadProcessMemory(hProc, EntryAddress + 16, ThisDisplayTag.NameOffset, 4, 0)
+            ReadProcessMemory(hProc, EntryAddress + 20, ThisDisplayTag.TagOffset, 4, 0)
+            ReadProcessMemory(hProc, EntryAddress + 24, ThisDisplayTag.Zeros(0), 4, 0)
+            ReadProcessMemory(hProc, EntryAddress + 28, ThisDisplayTag.Zeros(1), 4, 0)
             name = ""
             x = 0
             ' NameOffset holds an address in the game's memory, not an offset into the entry, so
@@ -158,9 +158,9 @@ Public Class HaloMemoryMap
             End While
             ThisDisplayTag.TagName = name
             ' A tag's size is measured up to the next entry's TagOffset, read 20 bytes into the
-            ' following entry (NameOffset + 52).
-            If DisplayName < TagCount - 1 Then
-                ReadProcessMemory(hProc, NameOffset + 20 + 32, TagSize, 4, 0)
+            ' following entry (EntryAddress + 52).
+            If TagIndex < TagCount - 1 Then
+                ReadProcessMemory(hProc, EntryAddress + 20 + 32, TagSize, 4, 0)
             Else
                 ' The last tag instead runs to IndexAddress + MetaSize, the end of the metadata
                 ' block.
