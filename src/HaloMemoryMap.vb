@@ -95,8 +95,8 @@ Public Class HaloMemoryMap
     ''' returns a zero handle.
     ''' </summary>
     Public Sub LoadMap()
-        Dim hProc, AmountRead, TagIndex, EntryAddress, TagSize As Integer, temp() As Byte, Offsets(1) As Long
-        Dim Old(1) As Integer, x, b, y2 As Integer, name As String, TagPointers(), CurrentTagList() As String
+        Dim hProc, MapNameByte, TagIndex, EntryAddress, TagSize As Integer, temp() As Byte, Offsets(1) As Long
+        Dim Old(1) As Integer, x, b, y As Integer, name As String, NewTagList(), CurrentTagList() As String
         Dim Processes() As Process = System.Diagnostics.Process.GetProcessesByName("halo")
         If Processes.Length = 0 Then Exit Sub
         hProc = OpenProcess(PROCESS_ALL_ACCESS, 0, Processes(0).Id)
@@ -106,13 +106,13 @@ Public Class HaloMemoryMap
         ReadProcessMemory(hProc, &H6A8090, MetaSize, 4, 0)
         ' Nonzero seed so the loop runs at least once; each pass reads one byte of the name at
         ' HeaderAddress + 32 and stops after a zero byte is read, which is not appended.
-        AmountRead = 1
+        MapNameByte = 1
         MapName = ""
-        y2 = 0
-        While AmountRead <> 0
-            ReadProcessMemory(hProc, HeaderAddress + 32 + y2, AmountRead, 1, 0)
-            If AmountRead <> 0 Then MapName &= Chr(AmountRead)
-            y2 += 1
+        y = 0
+        While MapNameByte <> 0
+            ReadProcessMemory(hProc, HeaderAddress + 32 + y, MapNameByte, 1, 0)
+            If MapNameByte <> 0 Then MapName &= Chr(MapNameByte)
+            y += 1
         End While
         ReadProcessMemory(hProc, IndexAddress, TagsAddress, 4, 0)
         ' The tag count sits 12 bytes after the tags pointer in the index header.
@@ -181,9 +181,9 @@ Public Class HaloMemoryMap
                 CurrentTagList(CurrentTagList.Length - 1) = ThisDisplayTag.TagName
                 TagsByClass(ThisDisplayTag.class1) = CurrentTagList
             Else
-                ReDim TagPointers(0)
-                TagPointers(0) = ThisDisplayTag.TagName
-                TagsByClass.Add(ThisDisplayTag.class1, TagPointers)
+                ReDim NewTagList(0)
+                NewTagList(0) = ThisDisplayTag.TagName
+                TagsByClass.Add(ThisDisplayTag.class1, NewTagList)
                 ' A class enters Classess only the first time it is seen, so the list holds no
                 ' duplicates.
                 ReDim Preserve Classess(Classess.Length)
