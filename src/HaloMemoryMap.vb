@@ -95,8 +95,8 @@ Public Class HaloMemoryMap
     ''' returns a zero handle.
     ''' </summary>
     Public Sub LoadMap()
-        Dim hProc, MapNameByte, TagIndex, EntryAddress, TagSize As Integer, temp() As Byte, Offsets(1) As Long
-        Dim Old(1) As Integer, x, b, y As Integer, name As String, NewTagList(), CurrentTagList() As String
+        Dim hProc, MapNameByte, TagIndex, EntryAddress, TagSize As Integer, temp() As Byte
+        Dim x, b, y As Integer, name As String, NewTagList(), CurrentTagList() As String
         Dim Processes() As Process = System.Diagnostics.Process.GetProcessesByName("halo")
         If Processes.Length = 0 Then Exit Sub
         hProc = OpenProcess(PROCESS_ALL_ACCESS, 0, Processes(0).Id)
@@ -171,7 +171,7 @@ Public Class HaloMemoryMap
             ThisDisplayTag.TagSize = TagSize - ThisDisplayTag.TagOffset
             ' Hashtable.Add throws ArgumentException on a duplicate key, which aborts the load
             ' partway through.
-            TagsByName.Add((ThisDisplayTag.class1 & ";" & ThisDisplayTag.TagName), ThisDisplayTag)
+            TagsByName.Add(ThisDisplayTag.class1 & ";" & ThisDisplayTag.TagName, ThisDisplayTag)
             TagsByIndent.Add(ThisDisplayTag.ident, ThisDisplayTag)
             If TagsByClass.ContainsKey(ThisDisplayTag.class1) Then
                 CurrentTagList = TagsByClass.Item(ThisDisplayTag.class1)
